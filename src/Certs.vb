@@ -29,9 +29,9 @@ Module Certs
 
         ' certificaat ondertekenen doorgeven
         If gebruik = "TA" Then
-            certificatestofound = certificates.Find(X509FindType.FindByKeyUsage, "DigitalSignature", False)
+            certificatestofound = certificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
         ElseIf gebruik = "EH" Then
-            certificatestofound = certificatesnonexp.Find(X509FindType.FindByKeyUsage, "NonRepudiation", False)
+            certificatestofound = certificatesnonexp.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.NonRepudiation, False)
         End If
 
         ' Any value of gebruik other than "TA" or "EH" leaves this collection empty, so it ends up
