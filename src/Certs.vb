@@ -131,7 +131,7 @@ Module Certs
 
         ' ".cer" is appended here and an existing file is overwritten. SignAndVerify builds the
         ' same name to reload the certificate.
-        My.Computer.FileSystem.WriteAllText(FileName & ".cer", certfile, False)
+        My.Computer.FileSystem.WriteAllText(FileName & ".cer", certfile, False, System.Text.Encoding.ASCII)
     End Sub
 
 

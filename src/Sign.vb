@@ -52,6 +52,9 @@ Module Sign
 
         If hashMethod = "SHA256" Then
             ref.DigestMethod = "http://www.w3.org/2001/04/xmlenc#sha256"
+        Else
+            ref.DigestMethod = "http://www.w3.org/2000/09/xmldsig#sha1"
+            Sig.SignedInfo.SignatureMethod = "http://www.w3.org/2000/09/xmldsig#rsa-sha1"
         End If
 
         ' Add the reference to the SignedXml object.
