@@ -44,7 +44,12 @@ Module Certs
             Console.WriteLine("Meer dan een certificaat: {0}{1}", certificatestofound.Count, Environment.NewLine)
             ' SelectFromCollection opens a Windows Forms dialog, so the calling thread must be
             ' STA. Main is marked for that.
-            certchoosen = X509Certificate2UI.SelectFromCollection(certificatestofound, "Select an X509 Certificate", "Choose a certificate to examine.", X509SelectionFlag.SingleSelection)(0)
+            ' Cancelling the dialog returns an empty collection.
+            certificatestofound = X509Certificate2UI.SelectFromCollection(certificatestofound, "Select an X509 Certificate", "Choose a certificate to examine.", X509SelectionFlag.SingleSelection)
+            If certificatestofound.Count = 0 Then
+                Throw New CryptographicException("Geen certificaat gekozen")
+            End If
+            certchoosen = certificatestofound(0)
         Else
             certchoosen = certificatestofound(0)
         End If
@@ -88,13 +93,13 @@ Module Certs
     'Maken dictionary op basis van uzi gegevens (subject)
     Function UziProps(ByVal x509 As X509Certificate2) As Dictionary(Of String, String)
         Dim result As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        ' Splits the subject on every comma. For "CN=A, O=B, C=NL" the keys are CN, O and C. An
-        ' attribute repeated in the subject makes Add throw ArgumentException. A part without "="
-        ' makes Substring throw.
-        Dim Subject() As String = x509.Subject.Split(","c)
+        ' One attribute per line, values without quotes, so a comma inside a value stays in it. For
+        ' "CN=A, O=B, C=NL" the keys are CN, O and C; an attribute repeated in the subject keeps its
+        ' last value.
+        Dim Subject() As String = x509.SubjectName.Decode(X500DistinguishedNameFlags.UseNewLines Or X500DistinguishedNameFlags.DoNotUseQuotes).Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
 
         For Each item As String In Subject
-            result.Add(item.Substring(0, item.IndexOf("=")).Trim, item.Substring(item.IndexOf("=") + 1).Trim)
+            result(item.Substring(0, item.IndexOf("=")).Trim) = item.Substring(item.IndexOf("=") + 1).Trim
         Next
 
         Return result

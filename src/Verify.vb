@@ -68,7 +68,8 @@ Module Verify
 
         'Verificatie met de eigen implementatie
         If signedXml.SignatureMethod = "http://www.w3.org/2001/04/xmldsig-more#rsa-sha256" Then
-            Return VerifySignature(signedXml, Cert, nsmgr, "SHA256")
+            ' Eerst de certificaatketen en geldigheid, zoals CheckSignature(Cert, False) die controleert
+            Return New X509Chain().Build(Cert) AndAlso VerifySignature(signedXml, Cert, nsmgr, "SHA256")
         Else
             Return signedXml.CheckSignature(Cert, False)
         End If

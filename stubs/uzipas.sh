@@ -3,8 +3,8 @@
 # certificates on Windows. For the name given it makes two self-signed RSA test certificates,
 # CN=<name>, valid from now for a year: one with key usage digitalSignature only (TA) and one with
 # nonRepudiation only (EH). Each goes with its private key into the current user's store "MY" as
-# Mono keeps it, and into the user's Trust store so that TA's chain check accepts it. Running it
-# again for the same name replaces that name's certificates.
+# Mono keeps it, and into the user's Trust store so that the chain check in verifying accepts it.
+# Running it again for the same name replaces that name's certificates.
 # Use: bash stubs/uzipas.sh "<name>"
 set -euo pipefail
 name="${1:?Use: bash stubs/uzipas.sh \"<name>\"}"

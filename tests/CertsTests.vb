@@ -19,4 +19,12 @@ Public Class CertsTests
         Dim e = Assert.Throws(Of CryptographicException)(Function() Certs.GetCertFromStore("XX"))
         Assert.Equal("Geen certificaat gevonden", e.Message)
     End Sub
+
+    ' data/arts.cer: subject OU=A, OU=B, CN="Arts, Jan".
+    <Fact>
+    Public Sub SubjectWithARepeatedAttributeAndACommaInTheName()
+        Dim uzi = Certs.UziProps(New X509Certificate2(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "arts.cer")))
+
+        Assert.Equal("Arts, Jan", uzi("CN"))
+    End Sub
 End Class

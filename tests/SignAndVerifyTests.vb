@@ -73,6 +73,21 @@ Public Class SignAndVerifyTests
     End Sub
 
     <Fact>
+    Public Sub EhSignatureOfAnUntrustedCertificateIsNotValid()
+        Run(Sample.Replace("signedData", "signedDataPrescription"), "EH")
+        Dim cert As New X509Certificate2(Certs.GetCertFromStore("EH").RawData)
+        Dim trust As New X509Store(StoreName.Root, StoreLocation.CurrentUser)
+        trust.Open(OpenFlags.ReadWrite)
+        trust.Remove(cert)
+        Try
+            Assert.False(Verify.VerifyXmlFileWithCert("msg_signed.xml", cert, Ns, "signedDataPrescription"))
+        Finally
+            trust.Add(cert)
+            trust.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SignatureCheckedWithAnotherCertificateIsNotValid()
         Run(Sample, "TA")
 
