@@ -14,7 +14,7 @@ trap 'rm -rf "$work"' EXIT
 mkdir -p "$store/MY" "$store/Trust"
 
 for cer in "$store/MY"/*.cer "$store/Trust"/*.cer; do
-    if [ -f "$cer" ] && [ "$(openssl x509 -inform DER -in "$cer" -noout -subject -nameopt RFC2253)" = "subject=CN=$name" ]; then
+    if [ -f "$cer" ] && [ "$(openssl x509 -inform DER -in "$cer" -noout -subject -nameopt utf8,sep_comma_plus)" = "subject=CN=$name" ]; then
         rm -f "$cer"
     fi
 done
