@@ -20,10 +20,11 @@ for cer in "$store/MY"/*.cer "$store/Trust"/*.cer; do
 done
 
 for usage in digitalSignature nonRepudiation; do
-    # Mono's X509Certificate2 drops a private key whose exponent d is shorter than the modulus
-    # (a few keys in a hundred): make keys until d has all 256 bytes.
+    # Mono's X509Certificate2 can drop a private key whose d or CRT values (p, q, dp, dq, qinv)
+    # are shorter than their full length (a few keys in a hundred): make keys until d has all 256
+    # bytes and the others 128.
     until openssl genrsa -traditional -out "$work/$usage.key" 2048 2>/dev/null &&
-        [ "$(openssl asn1parse -in "$work/$usage.key" | awk '/INTEGER/ && ++n == 4 { sub(/.*l= */, ""); print $1 }')" -ge 256 ]; do :; done
+        openssl asn1parse -in "$work/$usage.key" | awk -F: '/INTEGER/ { n++; b = length($NF) / 2 } n == 4 && b < 256 || n > 4 && b < 128 { bad = 1 } END { exit bad }'; do :; done
     openssl req -x509 -key "$work/$usage.key" -days 365 -subj "/CN=$name" \
         -addext "keyUsage=critical,$usage" -out "$work/$usage.pem"
     openssl x509 -in "$work/$usage.pem" -outform DER -out "$work/$usage.cer"
