@@ -36,9 +36,7 @@ Module Helpers
         ' load document to sign
         xmlDoc.Load(Filename)
 
-        Dim token As New XmlDocument
-        token.PreserveWhitespace = True
-        token = GetToken(xmlDoc.DocumentElement, context)
+        Dim token As XmlDocument = GetToken(xmlDoc.DocumentElement, context)
 
         'Compute the C14N hash for the XML document.
         Dim HashTransform As New XmlDsigExcC14NTransform
@@ -125,7 +123,7 @@ Module Helpers
         ' Needs a stream that reports Length. A stream longer than Int32.MaxValue makes ToInt32
         ' throw OverflowException.
         Dim length As Int32 = Convert.ToInt32(stream.Length)
-        Dim buffer As Byte() = New [Byte](length - 1) {}
+        Dim buffer As Byte() = New Byte(length - 1) {}
 
         stream.Read(buffer, 0, length)
         ' The stream is closed here, so callers must not use it afterwards.

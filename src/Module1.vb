@@ -40,7 +40,6 @@ Module Module1
             Dim context As String
             Dim shaversion As String
             Dim outputfilename As String
-            Dim NameTable As NameTable = New NameTable()
 
             context = "signedData"
             shaversion = "SHA1"

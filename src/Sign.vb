@@ -33,9 +33,7 @@ Module Sign
         xmldoc.Load(Filename)
 
         'neem alleen het deel dat moet worden gesigned, met DTD
-        Dim tokenXml As New XmlDocument
-        tokenXml.PreserveWhitespace = True
-        tokenXml = GetToken(xmldoc.DocumentElement, context)
+        Dim tokenXml As XmlDocument = GetToken(xmldoc.DocumentElement, context)
 
         'Declareer Signed Xml en certificaat
         Dim Sig As New SignedXml(tokenXml)

@@ -12,8 +12,7 @@ Module Verify
                                                context As String) As Boolean
 
         ' Declareer Signed Xml en certificaat
-        Dim signedXml As New SignedXml
-        signedXml = GetSignedXml(SignatureFileName, nsmgr, context)
+        Dim signedXml As SignedXml = GetSignedXml(SignatureFileName, nsmgr, context)
 
         ' Bepaal ShaVersion uit de DigestMethod
         Dim ShaVersion = ""
@@ -85,7 +84,7 @@ Module Verify
                                     nsmgr As XmlNamespaceManager,
                                     ShaVersion As String) As Boolean
 
-        Dim Key As New RSACryptoServiceProvider
+        Dim Key As RSACryptoServiceProvider
         Dim xmlDsigExcC14NTransform = New XmlDsigExcC14NTransform()
         Dim signingInfoDoc As New XmlDocument
 
