@@ -13,7 +13,6 @@ Module Certs
     ' Windows cert store
     ' use certificate manager to delete certificates from store
     Function GetCertFromStore(ByVal gebruik As String) As X509Certificate2
-        Dim certResult As X509Certificate2 = Nothing
         Const MY_STORE As String = "MY"
 
         Dim X509Store As New X509Store(MY_STORE, StoreLocation.CurrentUser)
@@ -54,9 +53,8 @@ Module Certs
             certchoosen = certificatestofound(0)
         End If
 
-        certResult = certchoosen
         X509Store.Close()
-        Return certResult
+        Return certchoosen
     End Function
 
 
@@ -68,8 +66,7 @@ Module Certs
         Dim certResult As X509Certificate2 = Nothing
 
         Try
-            Dim cert As X509Certificate2 = New X509Certificate2(Filename)
-            certResult = cert
+            certResult = New X509Certificate2(Filename)
         Catch ex As CryptographicException
             Console.WriteLine("Information could not be written out for this certificate.")
         End Try
@@ -82,8 +79,7 @@ Module Certs
         Dim certResult As X509Certificate2 = Nothing
 
         Try
-            Dim cert As X509Certificate2 = New X509Certificate2(certdata)
-            certResult = cert
+            certResult = New X509Certificate2(certdata)
         Catch ex As CryptographicException
             Console.WriteLine("Information could not be written out for this certificate.")
         End Try
