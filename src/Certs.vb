@@ -48,10 +48,8 @@ Module Certs
             If certificatestofound.Count = 0 Then
                 Throw New CryptographicException("Geen certificaat gekozen")
             End If
-            certchoosen = certificatestofound(0)
-        Else
-            certchoosen = certificatestofound(0)
         End If
+        certchoosen = certificatestofound(0)
 
         X509Store.Close()
         Return certchoosen
